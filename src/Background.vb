@@ -28,11 +28,33 @@ Public Class Background
         MyBase.Initialize()
 
     End Sub
+    Protected Overrides Sub LoadContent()
+        colorTexture = Game.Content.Load(Of Texture2D)("background")
+        backTexture = Game.Content.Load(Of Texture2D)("backgroundback")
+
+        myEffect = New BasicEffect(GraphicsDevice) With {.TextureEnabled = True, .Texture = colorTexture}
+        myEffectBack = New BasicEffect(GraphicsDevice) With {.TextureEnabled = True, .Texture = backTexture}
+
+        ' The front quad lies mintDist ahead, the back one four times as far and six times as
+        ' large, so it fills the view at any turn. X runs from +size to -size so the strip faces
+        ' the camera, which looks along +Z.
+        myPrimitives = CreateQuad(mintSize, mintDist)
+        myPrimitivesback = CreateQuad(mintSize * 6, mintDist * 4)
+
+        MyBase.LoadContent()
+    End Sub
+    Private Function CreateQuad(ByVal intSize As Integer, ByVal intDist As Integer) As VertexPositionTexture()
+        Return New VertexPositionTexture() { _
+            New VertexPositionTexture(New Vector3(intSize, intSize, intDist), New Vector2(0, 0)), _
+            New VertexPositionTexture(New Vector3(-intSize, intSize, intDist), New Vector2(1, 0)), _
+            New VertexPositionTexture(New Vector3(intSize, -intSize, intDist), New Vector2(0, 1)), _
+            New VertexPositionTexture(New Vector3(-intSize, -intSize, intDist), New Vector2(1, 1))}
+    End Function
     Public Overrides Sub Draw(ByVal gameTime As GameTime)
         If Enabled = True Then
             ' Save current render states
             Dim savedRenderState As RenderStates = New RenderStates()
-            savedRenderState.RecordRenderState(GraphicsDevice)
+            RecordRenderState(savedRenderState, GraphicsDevice)
 
             ' Blending is on and depth testing off, so the backdrop never hides or clips the
             ' track. The saved states are restored afterwards so later components get their own
@@ -51,7 +73,7 @@ Public Class Background
             GraphicsDevice.DrawUserPrimitives(Of VertexPositionTexture)(PrimitiveType.TriangleStrip, myPrimitives, 0, 2)
 
             ' Restore render states
-            savedRenderState.RestoreRenderState(GraphicsDevice)
+            RestoreRenderState(savedRenderState, GraphicsDevice)
         End If
         MyBase.Draw(gameTime)
     End Sub

@@ -40,6 +40,33 @@ Public Class LevelPicker
     Public Overrides Sub Initialize()
         MyBase.Initialize()
     End Sub
+
+    Protected Overrides Sub LoadContent()
+        SpriteBatch = New SpriteBatch(GraphicsDevice)
+
+        mCheck = Game.Content.Load(Of Texture2D)("check")
+        mEffect = New BasicEffect(GraphicsDevice) With {.TextureEnabled = True, .Texture = mCheck}
+        mQuad = Helpers.CreateScrollQuad(-1)
+
+        mBacker = Game.Content.Load(Of Texture2D)("backer")
+        mNormalLevItem = Game.Content.Load(Of Texture2D)("levelitem")
+        mLockedLevItem = Game.Content.Load(Of Texture2D)("levellocked")
+        mFont = Game.Content.Load(Of SpriteFont)("motorwerklarge")
+        SaveGame = New savegame
+
+        ' Twelve tiles in three rows of four, centred on the panel.
+        Dim intLeft As Integer = CInt(GraphicsDevice.Viewport.Width / 2 - (4 * mNormalLevItem.Width + 3 * 30) / 2)
+        Dim intTop As Integer = CInt(GraphicsDevice.Viewport.Height / 2 - (3 * mNormalLevItem.Height + 2 * 15) / 2)
+        ReDim Levels(11)
+        For i As Integer = 0 To Levels.Count - 1
+            Dim pos As New Vector2(intLeft + (i Mod 4) * (mNormalLevItem.Width + 30), intTop + (i \ 4) * (mNormalLevItem.Height + 15))
+            Levels(i) = New LPItem(i + 1, mNormalLevItem, mLockedLevItem, mFont, pos, Not SaveGame.LevelUnLocked(i + 1))
+        Next
+
+        mloaded = True
+        MyBase.LoadContent()
+    End Sub
+
     Public Overrides Sub Update(ByVal gameTime As GameTime)
         If mloaded Then
 
@@ -154,6 +181,20 @@ Public Class LPItem
     Private mCollision As Rectangle
     Private mFont As SpriteFont
     Private mPosition As Vector2
+
+    ''' <summary>
+    ''' A locked tile keeps an empty collision rectangle, so it ignores touches.
+    ''' </summary>
+    Public Sub New(ByVal Level As Integer, ByVal TextureNormal As Texture2D, ByVal TextureLocked As Texture2D, ByVal Font As SpriteFont, ByVal Position As Vector2, ByVal Locked As Boolean)
+        mLevel = Level
+        mTextureNormal = TextureNormal
+        mTextureLocked = TextureLocked
+        mFont = Font
+        mPosition = Position
+        mLocked = Locked
+        If Not Locked Then mCollision = New Rectangle(CInt(Position.X), CInt(Position.Y), TextureNormal.Width, TextureNormal.Height)
+    End Sub
+
     Public Sub Draw(ByRef SpriteBatch As SpriteBatch)
         If mLocked Then
             SpriteBatch.Draw(mTextureLocked, mPosition, Color.White)

@@ -141,6 +141,16 @@ Public Class Game1
                     Components.Add(HighScore)
                     mblnLoading = False
 
+                Case 801
+                    Components.Remove(HighScore)
+                    HighScore.Dispose()
+                    HighScore = Nothing
+
+                Case 802
+                    TitleScreen = New TitleScreen(Me) With {.DrawOrder = 10}
+                    Components.Add(TitleScreen)
+                    mblnLoading = False
+
             End Select
         End If
 
@@ -154,7 +164,7 @@ Public Class Game1
     End Sub
 
     Protected Overrides Sub Draw(ByVal gameTime As GameTime)
-
+        GraphicsDevice.Clear(ClearOptions.Target Or ClearOptions.DepthBuffer, Color.Black, 1.0F, 0)
 
         ' Background is Nothing until step 1 runs, so Update must run before the first Draw.
         ' Enabled only stops its updates while loading.
@@ -181,6 +191,16 @@ Public Class Game1
     Private Sub TitleScreen_Start() Handles TitleScreen.Start
         mblnLoading = True
         mintStep = 500
+    End Sub
+
+    Private Sub TitleScreen_Scores() Handles TitleScreen.Scores
+        mblnLoading = True
+        mintStep = 700
+    End Sub
+
+    Private Sub HighScore_ScoreExit() Handles HighScore.ScoreExit
+        mblnLoading = True
+        mintStep = 800
     End Sub
 
     Private Sub GameRun_ReloadTitle() Handles GameRun.ReloadTitle

@@ -15,6 +15,20 @@ Public Class GameCamera
     Private mViewNear As Single
     Private mViewFar As Single
 
+    ''' <summary>
+    ''' Field of view, near and far are set before the setters rebuild the projection, and the
+    ''' camera starts at the origin looking ahead along Z.
+    ''' </summary>
+    Public Sub New(ByVal game As Game)
+        MyBase.New(game)
+        mViewField = MathHelper.PiOver4
+        mViewNear = 0.1F
+        mViewFar = 1000.0F
+        SetProjection()
+        mPosition = Vector3.Zero
+        LookAt = New Vector3(0, 0, 1)
+    End Sub
+
     Public ReadOnly Property Projection() As Matrix
         Get
             Return mProjection

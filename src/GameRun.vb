@@ -159,6 +159,7 @@ Partial Public Class GameRun : Inherits DrawableGameComponent : Implements IGame
         Game.Components.Remove(Ball)
         Game.Components.Remove(Controls)
         Game.Components.Remove(SEState)
+        RemoveBars()
 
         Level = Nothing
         Ball = Nothing

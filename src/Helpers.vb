@@ -48,6 +48,20 @@ Friend Module Helpers
     End Sub
 
     ''' <summary>
+    ''' The scrolling backdrop of the menu screens: a quad in screen space, so its effect keeps
+    ''' identity matrices, from the top of the screen down to sngBottom (1 top, -1 bottom). U runs
+    ''' from 0 to 15 so the screens can scroll it.
+    ''' </summary>
+    Public Function CreateScrollQuad(ByVal sngBottom As Single) As VertexPositionTexture()
+        Dim sngV As Single = (1 - sngBottom) * 4.5F
+        Return New VertexPositionTexture() { _
+            New VertexPositionTexture(New Vector3(-1, 1, 0), New Vector2(0, 0)), _
+            New VertexPositionTexture(New Vector3(1, 1, 0), New Vector2(15, 0)), _
+            New VertexPositionTexture(New Vector3(-1, sngBottom, 0), New Vector2(0, sngV)), _
+            New VertexPositionTexture(New Vector3(1, sngBottom, 0), New Vector2(15, sngV))}
+    End Function
+
+    ''' <summary>
     ''' Game level Item
     ''' </summary>
     ''' <remarks></remarks>

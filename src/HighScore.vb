@@ -34,9 +34,25 @@ Public Class HighScore
         MyBase.Initialize()
     End Sub
 
+    Protected Overrides Sub LoadContent()
+        SpriteBatch = New SpriteBatch(GraphicsDevice)
+        mCheck = Game.Content.Load(Of Texture2D)("check")
+        mEffect = New BasicEffect(GraphicsDevice) With {.TextureEnabled = True, .Texture = mCheck}
+        mQuad = Helpers.CreateScrollQuad(-1)
+        mBacker = Game.Content.Load(Of Texture2D)("backer")
+        mFont = Game.Content.Load(Of SpriteFont)("motorwerk")
+        SaveGame = New savegame
+        mloaded = True
+        MyBase.LoadContent()
+    End Sub
+
     Private mTCord As Single = 0.0
     Public Overrides Sub Update(ByVal gameTime As GameTime)
         If mloaded Then
+            ' Only a new touch leaves, not the finger still down from the title's button.
+            For Each t As TouchLocation In TouchPanel.GetState()
+                If t.State = TouchLocationState.Pressed Then RaiseEvent ScoreExit()
+            Next
             ' A step of 0.05 per update wraps after 20 updates, so the scroll repeats every 20
             ' frames.
             mTCord += 0.05
@@ -95,6 +111,11 @@ Public Class HighScore
             ' The panel is drawn after the quad so it sits on top. Its position is rounded to
             ' whole pixels and centred in the viewport.
             SpriteBatch.Draw(mBacker, New Microsoft.Xna.Framework.Vector2(CInt(GraphicsDevice.Viewport.Width / 2 - (mBacker.Width / 2)), CInt(GraphicsDevice.Viewport.Height / 2 - (mBacker.Height / 2))), Microsoft.Xna.Framework.Color.White)
+            ' The best score of each level, in two columns of six on the panel.
+            For intLevel As Integer = 1 To 12
+                SpriteBatch.DrawString(mFont, "Level " & intLevel.ToString & ": " & SaveGame.LevelScore(intLevel).ToString, _
+                    New Vector2(GraphicsDevice.Viewport.Width / 2 - 270 + ((intLevel - 1) \ 6) * 280, GraphicsDevice.Viewport.Height / 2 - 150 + ((intLevel - 1) Mod 6) * 50), Color.Yellow)
+            Next
             SpriteBatch.End()
             Helpers.RestoreRenderState(renderState, GraphicsDevice)
         End If

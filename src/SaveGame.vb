@@ -22,6 +22,10 @@ Public Class savegame
         Return Level <= mData.CurrentLevel
     End Function
 
+    Public Function LevelScore(ByVal Level As Integer) As Long
+        Return mData.LevelScores(Level - 1)
+    End Function
+
     Public Sub New()
         LoadData()
     End Sub

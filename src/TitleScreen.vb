@@ -23,14 +23,15 @@ Public Class TitleScreen
     Private mQuad() As VertexPositionTexture
     Private mEffect As BasicEffect
     Private mCheck As Texture2D
-    Private mTitle, mStart, mEnd As Texture2D
+    Private mTitle, mStart, mEnd, mScores As Texture2D
 
     Private mTCord, mLSize As Single
-    Private mStartButton, mEndButton As Rectangle
+    Private mStartButton, mEndButton, mScoresButton As Rectangle
 
     Private mloaded As Boolean
 
     Public Event Start()
+    Public Event Scores()
 
     Public ReadOnly Property CameraPosition As Vector3 Implements IGameProto.CameraPosition
         Get
@@ -104,6 +105,7 @@ Public Class TitleScreen
         spriteBatch.Draw(mTitle, New Rectangle(CInt(GraphicsDevice.Viewport.Width / 2) - CInt(mTitle.Width * mLSize / 2), 20, mTitle.Width * mLSize, mTitle.Height * mLSize), Color.White)
         spriteBatch.Draw(mStart, mStartButton, Color.White)
         spriteBatch.Draw(mEnd, mEndButton, Color.White)
+        spriteBatch.Draw(mScores, mScoresButton, Color.White)
 
         spriteBatch.End()
 
@@ -113,14 +115,56 @@ Public Class TitleScreen
     End Sub
 
     Private Sub Level_EndOfLevel() Handles Level.EndOfLevel
-        ' Sends the camera back to Z 0 when the level ends, so the demo runs again.
+        ' Sends the camera back to Z 0 and reloads the track, which raises EndOfLevel once for
+        ' each load, so the demo runs again at every end.
         cLocation.Z = 0
+        Level.LoadLevel(LevelData.FileName)
     End Sub
 
     Public Overrides Sub Initialize()
 
         MyBase.Initialize()
 
+    End Sub
+
+    Protected Overrides Sub LoadContent()
+        spriteBatch = New SpriteBatch(GraphicsDevice)
+
+        ' Entry 0 of LevelInfo is the demo track.
+        LevelData = New Helpers.GameItems(Game)
+        Level.LoadLevel(LevelData.FileName)
+
+        Effect = New BasicEffect(GraphicsDevice)
+        Effect.World = Matrix.Identity
+        Effect.FogEnabled = True
+        Effect.FogColor = New Vector3(0, 0, 0)
+        Effect.FogEnd = LevelData.UnitSize * Level.RowCount
+        Effect.FogStart = LevelData.UnitSize * 4
+        Effect.View = Parent.Camera.View
+        Effect.Projection = Parent.Camera.Projection
+        Effect.VertexColorEnabled = True
+
+        ' The backdrop is a band across the top of the screen, behind the title.
+        mCheck = Game.Content.Load(Of Texture2D)("check")
+        mEffect = New BasicEffect(GraphicsDevice) With {.TextureEnabled = True, .Texture = mCheck}
+        mQuad = Helpers.CreateScrollQuad(0.4F)
+
+        mTitle = Game.Content.Load(Of Texture2D)("title")
+        mStart = Game.Content.Load(Of Texture2D)("start")
+        mEnd = Game.Content.Load(Of Texture2D)("exit")
+        mScores = Game.Content.Load(Of Texture2D)("scores")
+
+        ' The buttons start below the screen and rise in Update: Start in the middle, then the
+        ' scores on the left and Exit on the right, side by side.
+        mStartButton = New Rectangle(CInt(GraphicsDevice.Viewport.Width / 2 - mStart.Width / 2), GraphicsDevice.Viewport.Height, mStart.Width, mStart.Height)
+        mEndButton = New Rectangle(CInt(GraphicsDevice.Viewport.Width / 2 + 10), GraphicsDevice.Viewport.Height + 100, mEnd.Width, mEnd.Height)
+        mScoresButton = New Rectangle(CInt(GraphicsDevice.Viewport.Width / 2 - 10 - mScores.Width), mEndButton.Y, mScores.Width, mScores.Height)
+
+        mMove = LevelData.UnitSize / 20
+        cLocation = New Vector3(LevelData.UnitSize * 2.5F, LevelData.UnitSize * 1.5F, 0)
+        mloaded = True
+
+        MyBase.LoadContent()
     End Sub
 
     Public Overrides Sub Update(ByVal gameTime As GameTime)
@@ -166,6 +210,7 @@ Public Class TitleScreen
                     Else
                         mEndButton.Y -= 20
                     End If
+                    mScoresButton.Y = mEndButton.Y
                 End If
 
             End If
@@ -182,6 +227,10 @@ Public Class TitleScreen
 
                     If IsTouching(t, mEndButton) Then
                         Parent.Exit()
+                    End If
+
+                    If IsTouching(t, mScoresButton) Then
+                        RaiseEvent Scores()
                     End If
                 Next
 

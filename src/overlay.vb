@@ -62,6 +62,10 @@ Public Class overlay
             Return mStartTime
         End Get
         Set(ByVal v As Boolean)
+            ' Started at GO, the countdown begins again from the level's time; stopped, it keeps
+            ' the time left.
+            If v And Not mStartTime Then Time = mTime
+            If Not v And mStartTime Then Time = Time
             mStartTime = v
         End Set
     End Property
@@ -139,7 +143,40 @@ Public Class overlay
         bmpJump = Game.Content.Load(Of Texture2D)("jump")
         mFont = Game.Content.Load(Of SpriteFont)("motorwerk")
 
+        ' Along the bottom of the screen: Left, Right, the blank middle and Jump at the right edge.
+        Dim intTop As Integer = GraphicsDevice.Viewport.Height - bmpLeft.Height
+        mLRectangle = New Rectangle(0, intTop, bmpLeft.Width, bmpLeft.Height)
+        mRRectangle = New Rectangle(mLRectangle.Right, intTop, bmpRight.Width, bmpRight.Height)
+        mJumpRectangle = New Rectangle(GraphicsDevice.Viewport.Width - bmpJump.Width, intTop, bmpJump.Width, bmpJump.Height)
+        mMRectangle = New Rectangle(mRRectangle.Right, intTop, mJumpRectangle.Left - mRRectangle.Right, bmpNothing.Height)
+
         MyBase.LoadContent()
+    End Sub
+
+    Public Overrides Sub Draw(ByVal gameTime As GameTime)
+        Dim renderState As New Helpers.RenderStates()
+        Helpers.RecordRenderState(renderState, GraphicsDevice)
+
+        spriteBatch.Begin()
+        spriteBatch.Draw(bmpLeft, mLRectangle, Color.White)
+        spriteBatch.Draw(bmpRight, mRRectangle, Color.White)
+        spriteBatch.Draw(bmpNothing, mMRectangle, Color.White)
+        spriteBatch.Draw(bmpJump, mJumpRectangle, Color.White)
+
+        ' Until GO and once the level has ended the clock stands still.
+        Dim sngTime As Single = mTime
+        If mStartTime Then sngTime = Time
+        DrawWord("Score: " & mScore.ToString, 10, 10, Color.White)
+        DrawWord("Time: " & CInt(Math.Ceiling(sngTime)).ToString, GraphicsDevice.Viewport.Width / 2, 10, Color.Yellow, 1)
+        DrawWord("Jumps: " & mJumps.ToString, GraphicsDevice.Viewport.Width - 10, 10, Color.White, 2)
+        If mblnDisplayFrameRate Then
+            mintFrameCounter += 1
+            DrawWord("FPS: " & mintFrameRate.ToString, 10, 45, Color.Gray)
+        End If
+        spriteBatch.End()
+
+        Helpers.RestoreRenderState(renderState, GraphicsDevice)
+        MyBase.Draw(gameTime)
     End Sub
     Public Overrides Sub Update(ByVal gameTime As GameTime)
         Dim mTouchState As TouchCollection = TouchPanel.GetState()
