@@ -1,4 +1,5 @@
 Imports System.IO
+Imports System.IO.IsolatedStorage
 Imports System.Reflection
 Imports Microsoft.Xna.Framework
 Imports Microsoft.Xna.Framework.Input.Touch
@@ -20,9 +21,12 @@ Public Module Driver
     End Sub
 
     ''' <summary>
-    ''' A save file that unlocks levels up to Level, with the given best scores.
+    ''' A new save file that unlocks levels up to Level, with the given best scores.
     ''' </summary>
     Public Sub WriteSave(ByVal Level As Integer, ParamArray Scores() As Long)
+        Using store As IsolatedStorageFile = IsolatedStorageFile.GetUserStoreForApplication()
+            If store.FileExists("gamedata.txt") Then store.DeleteFile("gamedata.txt")
+        End Using
         Dim save As New savegame
         save.SetLevel(Level)
         For i As Integer = 0 To Scores.Length - 1
@@ -112,7 +116,7 @@ Public Module Driver
     ''' From the title's Start through the picker's tile to level Level, before READY.
     ''' </summary>
     Public Function OpenLevel(ByVal game As Game1, ByVal Level As Integer) As GameRun
-        If Level > 1 Then WriteSave(Level)
+        WriteSave(Level)
         Dim start As Rectangle = GetField(ToTitle(game), "mStartButton")
         Tap(game, start.Center.X, start.Center.Y)
         RunUntil(game, Function() Screen(Of LevelPicker)(game) IsNot Nothing)

@@ -1,0 +1,45 @@
+Imports Xunit
+
+''' <summary>
+''' Job 3 and the picker's part of job 9.
+''' </summary>
+Public Class PickerTests
+    Inherits GameTest
+
+    Private Function OpenPicker() As LevelPicker
+        Dim start As Microsoft.Xna.Framework.Rectangle = GetField(ToTitle(game), "mStartButton")
+        Tap(game, start.Center.X, start.Center.Y)
+        RunUntil(game, Function() Screen(Of LevelPicker)(game) IsNot Nothing)
+        Return Screen(Of LevelPicker)(game)
+    End Function
+
+    Private Function Locked(ByVal picker As LevelPicker) As Boolean()
+        Return CType(GetField(picker, "Levels"), LPItem()).Select(Function(item) CBool(GetField(item, "mLocked"))).ToArray()
+    End Function
+
+    <Fact>
+    Public Sub StartOpensPickerLockedTileIgnoresTouchUnlockedTileStartsLevel()
+        WriteSave(1)
+        Dim picker As LevelPicker = OpenPicker()
+        Assert.Equal(New Boolean() {False, True, True, True, True, True, True, True, True, True, True, True}, Locked(picker))
+
+        Tap(game, TileX(2), TileY(2))
+        Frames(game, 3)
+        Assert.Null(Screen(Of GameRun)(game))
+        Assert.Same(picker, Screen(Of LevelPicker)(game))
+
+        Tap(game, TileX(1), TileY(1))
+        RunUntil(game, Function() Screen(Of GameRun)(game) IsNot Nothing, 5)
+        Assert.Null(Screen(Of LevelPicker)(game))
+        Dim level As Byte = GetField(Screen(Of GameRun)(game), "LevelData").Level
+        Assert.Equal(1, level)
+    End Sub
+
+    <Fact>
+    Public Sub SaveFileUnlocksTilesUpToItsLevel()
+        WriteSave(3, 500)
+        Dim tiles() As Boolean = Locked(OpenPicker())
+        Assert.Equal(New Boolean() {False, False, False, True}, tiles.Take(4).ToArray())
+    End Sub
+
+End Class
