@@ -184,6 +184,8 @@ Public Class overlay
         Dim blnHandled As Boolean = False 'Did we get a button press?
         ' The Time getter reads this, so Time must not be read before the first Update.
         mtmrGameTime = gameTime
+        ' The clock stands still while it is not started: its start moves on with the game.
+        If Not mStartTime Then mtmrStartTime += gameTime.ElapsedGameTime
         For Each mLocation As TouchLocation In mTouchState
             'left was hit
             If IsTouching(mLocation, mLRectangle) Then
