@@ -62,10 +62,6 @@ Public Class overlay
             Return mStartTime
         End Get
         Set(ByVal v As Boolean)
-            ' Started at GO, the countdown begins again from the level's time; stopped, it keeps
-            ' the time left.
-            If v And Not mStartTime Then Time = mTime
-            If Not v And mStartTime Then Time = Time
             mStartTime = v
         End Set
     End Property
@@ -163,9 +159,8 @@ Public Class overlay
         spriteBatch.Draw(bmpNothing, mMRectangle, Color.White)
         spriteBatch.Draw(bmpJump, mJumpRectangle, Color.White)
 
-        ' Until GO and once the level has ended the clock stands still.
         Dim sngTime As Single = mTime
-        If mStartTime Then sngTime = Time
+        If mtmrGameTime IsNot Nothing Then sngTime = Time
         DrawWord("Score: " & mScore.ToString, 10, 10, Color.White)
         DrawWord("Time: " & CInt(Math.Ceiling(sngTime)).ToString, GraphicsDevice.Viewport.Width / 2, 10, Color.Yellow, 1)
         DrawWord("Jumps: " & mJumps.ToString, GraphicsDevice.Viewport.Width - 10, 10, Color.White, 2)
@@ -182,10 +177,12 @@ Public Class overlay
         Dim mTouchState As TouchCollection = TouchPanel.GetState()
         Dim mKeyState As KeyboardState = Keyboard.GetState 'Determine movement
         Dim blnHandled As Boolean = False 'Did we get a button press?
+        ' The clock stands still while it is not started: its start moves on with the game. A time
+        ' set before the first Update counts from the first Update.
+        If Not mStartTime And mtmrGameTime IsNot Nothing Then mtmrStartTime += gameTime.ElapsedGameTime
+        If mtmrGameTime Is Nothing Then mtmrStartTime = gameTime.TotalGameTime
         ' The Time getter reads this, so Time must not be read before the first Update.
         mtmrGameTime = gameTime
-        ' The clock stands still while it is not started: its start moves on with the game.
-        If Not mStartTime Then mtmrStartTime += gameTime.ElapsedGameTime
         For Each mLocation As TouchLocation In mTouchState
             'left was hit
             If IsTouching(mLocation, mLRectangle) Then

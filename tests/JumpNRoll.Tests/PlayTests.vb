@@ -32,7 +32,7 @@ Public Class PlayTests
         Frames(game, 30)
         Assert.False(GetField(run, "mblnLevelStarted"))
         Assert.Equal(3.0F, Ball(run).LocationZ)
-        Assert.Equal(CSng(levelTime), GetField(Controls(run), "mTime"))
+        Assert.Equal(CSng(levelTime), Controls(run).Time)
 
         RunUntil(game, Function() GetField(run, "mblnLevelStarted"), 100)
         Dim z As Single = Ball(run).LocationZ
@@ -168,11 +168,11 @@ Public Class PlayTests
         RunUntil(game, Function() Items(run).LevelEnded, 300)
         Dim score As Long = Controls(run).Score
         Dim jumps As Integer = Controls(run).Jumps
-        Dim timeLeft As Single = GetField(Controls(run), "mTime")
+        Dim timeLeft As Single = Controls(run).Time
         Assert.True(timeLeft > 0)
         ' Once the level has ended the clock stands still until the tally.
         Frames(game, 20)
-        Assert.Equal(timeLeft, CSng(GetField(Controls(run), "mTime")))
+        Assert.Equal(timeLeft, Controls(run).Time)
 
         RunUntil(game, Function() Items(run).Level = 2, 600)
         Dim save As New savegame
@@ -184,9 +184,9 @@ Public Class PlayTests
 
         Assert.False(Items(run).LevelEnded)
         Assert.False(GetField(run, "mblnLevelStarted"))
-        Assert.Equal(CSng(Items(run).LevelTime), GetField(Controls(run), "mTime"))
         Assert.Equal(3.0F, Ball(run).LocationZ)
         RunUntil(game, Function() GetField(run, "mblnLevelStarted"), 150)
+        Assert.Equal(CSng(Items(run).LevelTime), Controls(run).Time, 1)
     End Sub
 
     <Fact>

@@ -1,0 +1,28 @@
+Imports Microsoft.Xna.Framework
+Imports Xunit
+
+''' <summary>
+''' Job 10: the high scores screen, from the title and back.
+''' </summary>
+Public Class HighScoreTests
+    Inherits GameTest
+
+    <Fact>
+    Public Sub ScoresButtonShowsSavedBestScoresAndATouchReturnsToTitle()
+        WriteSave(2, 1234)
+        Dim button As Rectangle = GetField(ToTitle(game), "mScoresButton")
+        Tap(game, button.Center.X, button.Center.Y, 6)
+        Dim scores As HighScore = Screen(Of HighScore)(game)
+        Assert.NotNull(scores)
+        Assert.Null(Screen(Of TitleScreen)(game))
+        ' The finger that opened the screen does not close it.
+        Frames(game, 3)
+        Assert.Same(scores, Screen(Of HighScore)(game))
+        Assert.Equal(1234L, CType(GetField(scores, "SaveGame"), savegame).LevelScore(1))
+
+        Tap(game, 400, 240, 1)
+        RunUntil(game, Function() Screen(Of TitleScreen)(game) IsNot Nothing, 5)
+        Assert.Null(Screen(Of HighScore)(game))
+    End Sub
+
+End Class
