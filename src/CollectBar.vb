@@ -54,12 +54,13 @@ Public Class LevelPicker
         mFont = Game.Content.Load(Of SpriteFont)("motorwerklarge")
         SaveGame = New savegame
 
-        ' Twelve tiles in three rows of four, centred on the panel.
-        Dim intLeft As Integer = CInt(GraphicsDevice.Viewport.Width / 2 - (4 * mNormalLevItem.Width + 3 * 30) / 2)
-        Dim intTop As Integer = CInt(GraphicsDevice.Viewport.Height / 2 - (3 * mNormalLevItem.Height + 2 * 15) / 2)
+        ' Twelve tiles in two rows of six across the top of the panel, all above the title's
+        ' Start button, so the finger that touched Start and is still down selects no level.
+        Dim intLeft As Integer = CInt(GraphicsDevice.Viewport.Width / 2 - (6 * mNormalLevItem.Width + 5 * 16) / 2)
+        Dim intTop As Integer = CInt(GraphicsDevice.Viewport.Height / 2 - 160)
         ReDim Levels(11)
         For i As Integer = 0 To Levels.Count - 1
-            Dim pos As New Vector2(intLeft + (i Mod 4) * (mNormalLevItem.Width + 30), intTop + (i \ 4) * (mNormalLevItem.Height + 15))
+            Dim pos As New Vector2(intLeft + (i Mod 6) * (mNormalLevItem.Width + 16), intTop + (i \ 6) * (mNormalLevItem.Height + 16))
             Levels(i) = New LPItem(i + 1, mNormalLevItem, mLockedLevItem, mFont, pos, Not SaveGame.LevelUnLocked(i + 1))
         Next
 

@@ -126,14 +126,14 @@ Public Module Driver
     End Function
 
     ''' <summary>
-    ''' Centre of the picker's tile for Level: three rows of four 100 pixel tiles.
+    ''' Centre of the picker's tile for Level: two rows of six 80 pixel tiles.
     ''' </summary>
     Public Function TileX(ByVal Level As Integer) As Integer
-        Return 155 + ((Level - 1) Mod 4) * 130 + 50
+        Return 120 + ((Level - 1) Mod 6) * 96 + 40
     End Function
 
     Public Function TileY(ByVal Level As Integer) As Integer
-        Return 75 + ((Level - 1) \ 4) * 115 + 50
+        Return 80 + ((Level - 1) \ 6) * 96 + 40
     End Function
 
     ''' <summary>
