@@ -132,18 +132,7 @@ Partial Public Class GameRun : Inherits DrawableGameComponent : Implements IGame
         'Load starting level
         LoadLevel(mIntLevel)
 
-        Effect = New BasicEffect(GraphicsDevice)
-
-        Effect.World = Matrix.Identity
-        Effect.FogEnabled = True
-        Effect.FogColor = New Vector3(0, 0, 0) 'Black
-        ' With UnitSize 1 and 30 rows, fog starts 4 units ahead and fully hides the track at 30
-        ' units.
-        Effect.FogEnd = Me.LevelData.UnitSize * (Me.Level.RowCount)
-        Effect.FogStart = Me.LevelData.UnitSize * 4
-        Effect.View = Parent.Camera.View
-        Effect.Projection = Parent.Camera.Projection
-        Effect.VertexColorEnabled = True
+        Effect = Helpers.CreateTrackEffect(GraphicsDevice, Me.LevelData.UnitSize, Me.Level.RowCount, Parent.Camera)
 
         MyBase.LoadContent()
     End Sub

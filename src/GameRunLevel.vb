@@ -22,7 +22,7 @@ Partial Public Class GameRun
     ''' the title is reloaded.
     ''' </summary>
     Private Sub LoadLevel(ByVal intLevel As Byte)
-        If intLevel >= Game.Content.Load(Of CrossClasses.LevelData())("LevelInfo").Length Then
+        If intLevel >= LevelData.LevelCount Then
             RaiseEvent ReloadTitle()
             Exit Sub
         End If

@@ -48,6 +48,25 @@ Friend Module Helpers
     End Sub
 
     ''' <summary>
+    ''' The effect a track is drawn with, in its vertex colours under the camera.
+    ''' </summary>
+    Public Function CreateTrackEffect(ByVal GraphicsDevice As GraphicsDevice, ByVal UnitSize As Single, ByVal RowCount As Integer, ByVal Camera As GameCamera) As BasicEffect
+        Dim Effect As New BasicEffect(GraphicsDevice)
+
+        Effect.World = Matrix.Identity
+        Effect.FogEnabled = True
+        Effect.FogColor = New Vector3(0, 0, 0) 'Black
+        ' With UnitSize 1 and 30 rows, fog starts 4 units ahead and fully hides the track at 30
+        ' units.
+        Effect.FogEnd = UnitSize * RowCount
+        Effect.FogStart = UnitSize * 4
+        Effect.View = Camera.View
+        Effect.Projection = Camera.Projection
+        Effect.VertexColorEnabled = True
+        Return Effect
+    End Function
+
+    ''' <summary>
     ''' The scrolling backdrop of the menu screens: a quad in screen space, so its effect keeps
     ''' identity matrices, from the top of the screen down to sngBottom (1 top, -1 bottom). U runs
     ''' from 0 to 15 so the screens can scroll it.
@@ -249,6 +268,15 @@ Friend Module Helpers
         ''' <remarks></remarks>
         Public Sub SetRenderTarget(blnHow As Boolean)
         End Sub
+
+        ''' <summary>
+        ''' Number of entries in LevelInfo, the title's demo track included
+        ''' </summary>
+        Public ReadOnly Property LevelCount As Integer
+            Get
+                Return mLevelData.Length
+            End Get
+        End Property
 
         ''' <summary>
         ''' Get level time

@@ -134,15 +134,7 @@ Public Class TitleScreen
         LevelData = New Helpers.GameItems(Game)
         Level.LoadLevel(LevelData.FileName)
 
-        Effect = New BasicEffect(GraphicsDevice)
-        Effect.World = Matrix.Identity
-        Effect.FogEnabled = True
-        Effect.FogColor = New Vector3(0, 0, 0)
-        Effect.FogEnd = LevelData.UnitSize * Level.RowCount
-        Effect.FogStart = LevelData.UnitSize * 4
-        Effect.View = Parent.Camera.View
-        Effect.Projection = Parent.Camera.Projection
-        Effect.VertexColorEnabled = True
+        Effect = Helpers.CreateTrackEffect(GraphicsDevice, LevelData.UnitSize, Level.RowCount, Parent.Camera)
 
         ' The backdrop is a band across the top of the screen, behind the title.
         mCheck = Game.Content.Load(Of Texture2D)("check")
