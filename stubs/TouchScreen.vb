@@ -1,6 +1,8 @@
 ' Stand-in for the phone's touch screen, a device that MonoGame DesktopGL does not feed: the left
 ' mouse button becomes one finger on TouchPanel, so the game's own TouchPanel.GetState() calls
 ' see it. MonoGame takes touches through its internal TouchPanel.AddEvent, reached by reflection.
+' The phone's panel holds a lifted finger for one frame; MonoGame's holds it until it is read, so
+' this reads the panel once a frame before handing it the frame's touches.
 Imports System.Reflection
 Imports Microsoft.Xna.Framework
 Imports Microsoft.Xna.Framework.Input
@@ -15,6 +17,7 @@ Public Class TouchScreen
     Private Shared ReadOnly mAddEvent As MethodInfo = GetType(TouchPanel).GetMethod("AddEvent", BindingFlags.Static Or BindingFlags.NonPublic, Nothing, New Type() {GetType(Integer), GetType(TouchLocationState), GetType(Vector2)}, Nothing)
     Private mblnDown As Boolean = False
     Private mLast As Vector2
+    Private Shared mPending As New List(Of TouchLocation)
 
     Public Sub New(ByVal game As Game)
         MyBase.New(game)
@@ -23,10 +26,10 @@ Public Class TouchScreen
     End Sub
 
     ''' <summary>
-    ''' Hands one finger event to TouchPanel.
+    ''' Queues one finger event, handed to TouchPanel in the next Update.
     ''' </summary>
     Public Shared Sub Touch(ByVal State As TouchLocationState, ByVal Position As Vector2)
-        mAddEvent.Invoke(Nothing, New Object() {1, State, Position})
+        mPending.Add(New TouchLocation(1, State, Position))
     End Sub
 
     Public Overrides Sub Update(ByVal gameTime As GameTime)
@@ -43,6 +46,12 @@ Public Class TouchScreen
         End If
         mblnDown = down
         mLast = position
+
+        TouchPanel.GetState()
+        For Each t As TouchLocation In mPending
+            mAddEvent.Invoke(Nothing, New Object() {t.Id, t.State, t.Position})
+        Next
+        mPending.Clear()
 
         MyBase.Update(gameTime)
     End Sub

@@ -20,9 +20,13 @@ Public Class HighScoreTests
         Assert.Same(scores, Screen(Of HighScore)(game))
         Assert.Equal(1234L, CType(GetField(scores, "SaveGame"), savegame).LevelScore(1))
 
-        Tap(game, 400, 240, 1)
-        RunUntil(game, Function() Screen(Of TitleScreen)(game) IsNot Nothing, 5)
+        ' A tap where the title's Exit button comes to rest: the title is back and waits.
+        Tap(game, 510, 400, 1)
+        Dim title As TitleScreen = ToTitle(game)
+        Frames(game, 5)
         Assert.Null(Screen(Of HighScore)(game))
+        Assert.Same(title, Screen(Of TitleScreen)(game))
+        Assert.False(HasExited(game))
     End Sub
 
 End Class
