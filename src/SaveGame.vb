@@ -31,10 +31,10 @@ Public Class savegame
     End Sub
 
     ''' <summary>
-    ''' Overwrites the unlocked level, even with a lower one. Nothing is stored until SaveData runs.
+    ''' Keeps only the highest unlocked level. Nothing is stored until SaveData runs.
     ''' </summary>
     Public Sub SetLevel(ByVal Level As Integer)
-        mData.CurrentLevel = Level
+        If Level > mData.CurrentLevel Then mData.CurrentLevel = Level
     End Sub
 
     Public Sub SetScore(ByVal Level As Integer, ByVal Score As Long)

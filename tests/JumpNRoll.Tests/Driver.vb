@@ -106,17 +106,18 @@ Public Module Driver
     ''' <summary>
     ''' Level Level, until GO.
     ''' </summary>
-    Public Function PlayLevel(ByVal game As Game1, ByVal Level As Integer) As GameRun
-        Dim run As GameRun = OpenLevel(game, Level)
+    Public Function PlayLevel(ByVal game As Game1, ByVal Level As Integer, Optional ByVal Save As Boolean = True) As GameRun
+        Dim run As GameRun = OpenLevel(game, Level, Save)
         RunUntil(game, Function() GetField(run, "mblnLevelStarted"), 150)
         Return run
     End Function
 
     ''' <summary>
-    ''' From the title's Start through the picker's tile to level Level, before READY.
+    ''' From the title's Start through the picker's tile to level Level, before READY; unless Save
+    ''' is False, a new save file first unlocks up to Level.
     ''' </summary>
-    Public Function OpenLevel(ByVal game As Game1, ByVal Level As Integer) As GameRun
-        WriteSave(Level)
+    Public Function OpenLevel(ByVal game As Game1, ByVal Level As Integer, Optional ByVal Save As Boolean = True) As GameRun
+        If Save Then WriteSave(Level)
         Dim start As Rectangle = GetField(ToTitle(game), "mStartButton")
         Tap(game, start.Center.X, start.Center.Y)
         RunUntil(game, Function() Screen(Of LevelPicker)(game) IsNot Nothing)

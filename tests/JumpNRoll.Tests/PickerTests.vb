@@ -18,28 +18,21 @@ Public Class PickerTests
     End Function
 
     <Fact>
-    Public Sub StartOpensPickerLockedTileIgnoresTouchUnlockedTileStartsLevel()
-        WriteSave(1)
+    Public Sub StartOpensPickerWithSavedTilesLockedTileIgnoresTouchUnlockedTileStartsLevel()
+        WriteSave(2)
         Dim picker As LevelPicker = OpenPicker()
-        Assert.Equal(New Boolean() {False, True, True, True, True, True, True, True, True, True, True, True}, Locked(picker))
+        Assert.Equal(New Boolean() {False, False, True, True, True, True, True, True, True, True, True, True}, Locked(picker))
 
-        Tap(game, TileX(2), TileY(2))
+        Tap(game, TileX(3), TileY(3))
         Frames(game, 3)
         Assert.Null(Screen(Of GameRun)(game))
         Assert.Same(picker, Screen(Of LevelPicker)(game))
 
-        Tap(game, TileX(1), TileY(1))
+        Tap(game, TileX(2), TileY(2))
         RunUntil(game, Function() Screen(Of GameRun)(game) IsNot Nothing, 5)
         Assert.Null(Screen(Of LevelPicker)(game))
         Dim level As Byte = GetField(Screen(Of GameRun)(game), "LevelData").Level
-        Assert.Equal(1, level)
-    End Sub
-
-    <Fact>
-    Public Sub SaveFileUnlocksTilesUpToItsLevel()
-        WriteSave(3, 500)
-        Dim tiles() As Boolean = Locked(OpenPicker())
-        Assert.Equal(New Boolean() {False, False, False, True}, tiles.Take(4).ToArray())
+        Assert.Equal(2, level)
     End Sub
 
 End Class

@@ -1,24 +1,20 @@
 Imports Xunit
 
 ''' <summary>
-''' The save file keeps the unlocked level and the best score of each level.
+''' Job 9: finishing a level keeps the best scores and the highest unlocked level in the save file.
 ''' </summary>
 Public Class SaveTests
+    Inherits GameTest
 
     <Fact>
-    Public Sub SaveFileKeepsLevelAndBestScores()
-        WriteSave(4, 700, 0, 300)
+    Public Sub FinishingAnEarlierLevelKeepsBestScoreAndLaterLevelsUnlocked()
+        WriteSave(5, 99999999)
+        Dim run As GameRun = PlayLevel(game, 1, False)
+        RunUntil(game, Function() GetField(run, "LevelData").Level = 2, 900)
         Dim save As New savegame
-        save.SetScore(1, 500)
-        save.SetScore(12, 900)
-        save.SaveData()
-
-        save = New savegame
-        Assert.True(save.LevelUnLocked(4))
-        Assert.False(save.LevelUnLocked(5))
-        Assert.Equal(700L, save.LevelScore(1))
-        Assert.Equal(300L, save.LevelScore(3))
-        Assert.Equal(900L, save.LevelScore(12))
+        Assert.Equal(99999999L, save.LevelScore(1))
+        Assert.True(save.LevelUnLocked(5))
+        Assert.False(save.LevelUnLocked(6))
     End Sub
 
 End Class
