@@ -105,7 +105,7 @@ Public Class Game1
                     GameRun.Dispose()
                     GameRun = Nothing
 
-                Case 1002
+                Case 1002, 802
                     TitleScreen = New TitleScreen(Me) With {.DrawOrder = 10}
                     Components.Add(TitleScreen)
                     mblnLoading = False
@@ -145,11 +145,6 @@ Public Class Game1
                     Components.Remove(HighScore)
                     HighScore.Dispose()
                     HighScore = Nothing
-
-                Case 802
-                    TitleScreen = New TitleScreen(Me) With {.DrawOrder = 10}
-                    Components.Add(TitleScreen)
-                    mblnLoading = False
 
             End Select
         End If
