@@ -47,7 +47,7 @@ Public Class Claw
         Dim mRotate As New Vector3(0, 90, 0)
         ' Row times UnitSize gives the distance along the track, five units below zero height.
         Dim mLocation As New Vector3(0, -Scale * 5, mRow * Scale)
-        Dim World As Matrix = Matrix.Identity * Matrix.CreateScale(mScale) * Matrix.CreateRotationX(mRotate.X) * Matrix.CreateRotationY(mRotate.Y) * Matrix.CreateRotationZ(mRotate.Z) * Matrix.CreateTranslation(mLocation)
+        Dim World As Matrix = Matrix.Identity * Matrix.CreateScale(mScale) * Matrix.CreateRotationX(MathHelper.ToRadians(mRotate.X)) * Matrix.CreateRotationY(MathHelper.ToRadians(mRotate.Y)) * Matrix.CreateRotationZ(MathHelper.ToRadians(mRotate.Z)) * Matrix.CreateTranslation(mLocation)
         For Each mesh As ModelMesh In mModel.Meshes
             ReDim BoneTransforms(mModel.Bones.Count)
             mModel.CopyAbsoluteBoneTransformsTo(BoneTransforms)

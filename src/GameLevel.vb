@@ -84,7 +84,7 @@ Public Function CheckSquare(ByRef Location As Vector3) As Microsoft.Xna.Framewor
             Return datColor
         Else
             msngX += CSng(mUnitSize * 0.1) * 2
-            intX = (msngX - (msngX Mod mUnitSize)) / mUnitSize
+            intX = Math.Min((msngX - (msngX Mod mUnitSize)) / mUnitSize, mWidth - 1)
             datColor = mdatLevel(intY * mWidth + intX)
 
             If datColor <> JumpType.Hole Then

@@ -161,7 +161,7 @@ Public Class ball
         Dim BoneTransforms(0 To 1) As Matrix
         ' Scale is applied first, then rotation about X, Y and Z in that order, then the move to
         ' mLocation.
-        Dim World As Matrix = Matrix.Identity * Matrix.CreateScale(mScale) * Matrix.CreateRotationX(mRotate.X) * Matrix.CreateRotationY(mRotate.Y) * Matrix.CreateRotationZ(mRotate.Z) * Matrix.CreateTranslation(mLocation)
+        Dim World As Matrix = Matrix.Identity * Matrix.CreateScale(mScale) * Matrix.CreateRotationX(MathHelper.ToRadians(mRotate.X)) * Matrix.CreateRotationY(MathHelper.ToRadians(mRotate.Y)) * Matrix.CreateRotationZ(MathHelper.ToRadians(mRotate.Z)) * Matrix.CreateTranslation(mLocation)
         For Each mesh As ModelMesh In mBall.Meshes
             ReDim BoneTransforms(mBall.Bones.Count)
             mBall.CopyAbsoluteBoneTransformsTo(BoneTransforms)
@@ -213,7 +213,7 @@ Public Class ball
             ' Z advances every frame. Height only drops once Z is past the limit or the ball is
             ' already below zero.
             LocationZ += mFallSpeed
-            If LocationZ > mStartLocation + mGameRun.UnitSize Or LocationY < 0 Then
+            If LocationZ > mHeldLocation.Z + mGameRun.UnitSize Or LocationY < 0 Then
                 LocationY -= mFallSpeed
             End If
             If LocationY < 0 Then

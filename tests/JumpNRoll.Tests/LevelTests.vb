@@ -25,6 +25,8 @@ Public Class LevelTests
         ' Within a tenth of a unit of the hole's edge the neighbour counts.
         Assert.Equal(JumpType.Normal1, level.CheckSquare(New Vector3(1.05F, 0, rowZ)))
         Assert.Equal(JumpType.Normal2, level.CheckSquare(New Vector3(3.95F, 0, rowZ)))
+        ' Past the last column the right probe reads that column, not the next row's first.
+        Assert.Equal(JumpType.Hole, level.CheckSquare(New Vector3(4.95F, 0, level.RowCount + 20.5F)))
         ' Lead-in rows and past the last row read as normal track.
         Assert.Equal(JumpType.Normal1, level.CheckSquare(New Vector3(2.5F, 0, 5.5F)))
         Assert.Equal(JumpType.Normal1, level.CheckSquare(New Vector3(2.5F, 0, level.RowCount + 60.5F)))

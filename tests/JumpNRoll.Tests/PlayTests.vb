@@ -31,6 +31,9 @@ Public Class PlayTests
         ' Until GO nothing moves and the clock stands at the level's time.
         Frames(game, 30)
         Assert.False(GetField(run, "mblnLevelStarted"))
+        ' The scenery bars are turned a quarter turn, their length across the track.
+        Dim bar As Matrix = game.Content.Load(Of Graphics.Model)("bigbar").Meshes(0).Effects.OfType(Of Graphics.BasicEffect)().First().World
+        Assert.Equal(0.0F, Vector3.TransformNormal(Vector3.UnitZ, bar).Z, 3)
         Assert.Equal(3.0F, Ball(run).LocationZ)
         Assert.Equal(CSng(levelTime), Controls(run).Time)
 
@@ -131,6 +134,10 @@ Public Class PlayTests
         Frames(game, 1)
         Assert.True(Ball(run).IsFalling)
         Assert.Equal(0.0F, CSng(Items(run).SpeedMultiplier))
+        ' It rolls on into the hole before it drops.
+        Frames(game, 1)
+        Assert.Equal(held.Y, Ball(run).LocationY)
+        Assert.True(Ball(run).LocationZ > held.Z)
 
         Dim lowest As Single = 0
         RunUntil(game, Function()
