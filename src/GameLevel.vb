@@ -114,6 +114,7 @@ Public Sub LoadLevel(ByVal strLevel As String)
 
     mdatLevel = Nothing
     mVertex = Nothing
+    If Not mVBuffer Is Nothing Then mVBuffer.Dispose()
     mVBuffer = Nothing
     mUnitSize = mGameRun.UnitSize
     ReDim mdatLevel(datTexture.Width * datTexture.Height - 1)

@@ -341,9 +341,8 @@ Partial Public Class GameRun : Inherits DrawableGameComponent : Implements IGame
         Dim lCurrentCamera As Single = 1
 
         'Only use input commands when level not finished
-        If mblnLevelStarted Then
-            ' Steering is scaled down on slow tiles (0.5) and blocked entirely (0) over a hole or
-            ' after the level ends.
+        If mblnLevelStarted And Not LevelData.LevelEnded Then
+            ' Steering is scaled down on slow tiles (0.5) and blocked entirely (0) over a hole.
             If LevelData.SpeedMultiplier < 1 Then lCurrentCamera = LevelData.SpeedMultiplier
 
             Select Case Type

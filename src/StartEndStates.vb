@@ -173,7 +173,7 @@ Public Class StartEndStates
         If mblnShowTimeOut Then
             If mOpStart = TimeSpan.Zero Then
                 mOpStart = gameTime.TotalGameTime
-                mFadeRect = Nothing
+                If mFadeRect IsNot Nothing Then mFadeRect.Dispose()
                 ' The viewport-sized texture is filled with black once per game-over. The fade
                 ' below draws it with a rising alpha tint.
                 mFadeRect = New Texture2D(GraphicsDevice, GraphicsDevice.Viewport.Width, GraphicsDevice.Viewport.Height)
@@ -232,7 +232,7 @@ Public Class StartEndStates
                 ' the frame rate.
                 If mcntOverLay.Time > 0 Then
                     mcntOverLay.Time -= 0.1F
-                    intTimeBonus += 100
+                    intTimeBonus += 1
                     mcntOverLay.Score += 100
                 End If
                 ' The drain can step below zero, so Time is clamped to 0. Because tspBonusEnd
