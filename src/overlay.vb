@@ -36,7 +36,7 @@ Public Class overlay
 
     Private mScore As Long = 0
     ''' <summary>
-    ''' Type is 1 for left, 2 for right and 3 for jump.
+    ''' Type is a KeyType: Left, Right or Jump.
     ''' </summary>
     Public Event ClickedItem(ByVal Type As Integer)
     Public Property Score() As Long
@@ -186,23 +186,23 @@ Public Class overlay
         For Each mLocation As TouchLocation In mTouchState
             'left was hit
             If IsTouching(mLocation, mLRectangle) Then
-                RaiseEvent ClickedItem(1)
+                RaiseEvent ClickedItem(KeyType.Left)
                 blnHandled = True
             End If
             'RIGHT was hit
             If IsTouching(mLocation, mRRectangle) And Not blnHandled Then
-                RaiseEvent ClickedItem(2)
+                RaiseEvent ClickedItem(KeyType.Right)
             End If
             'Jump was hit
             If IsTouching(mLocation, mJumpRectangle) Then
-                RaiseEvent ClickedItem(3)
+                RaiseEvent ClickedItem(KeyType.Jump)
             End If
         Next
         ' Keys fire every frame while held, on top of any touches, so a command can be raised
         ' twice in one frame.
-        If mKeyState.IsKeyDown(Keys.Left) Then RaiseEvent ClickedItem(1)
-        If mKeyState.IsKeyDown(Keys.Right) Then RaiseEvent ClickedItem(2)
-        If mKeyState.IsKeyDown(Keys.Space) Then RaiseEvent ClickedItem(3)
+        If mKeyState.IsKeyDown(Keys.Left) Then RaiseEvent ClickedItem(KeyType.Left)
+        If mKeyState.IsKeyDown(Keys.Right) Then RaiseEvent ClickedItem(KeyType.Right)
+        If mKeyState.IsKeyDown(Keys.Space) Then RaiseEvent ClickedItem(KeyType.Jump)
 
 
         If mblnDisplayFrameRate Then
