@@ -84,7 +84,6 @@ Public Class Background
             ' the update rate.
             msngRotate += mintSize * 0.0000002
 
-            Dim aGame As Game1 = Game
             ' Translating before rotating swings the quad around the view axis at a radius of 2700
             ' instead of spinning it in place.
             myEffect.World = Matrix.Identity * Matrix.CreateTranslation(New Vector3(0, mintSize * 0.9, 0)) * Matrix.CreateRotationZ(msngRotate)
@@ -95,7 +94,6 @@ Public Class Background
 
             myEffectBack.View = Matrix.CreateLookAt(Vector3.Zero, New Vector3(0, 0, mintDist * 4 + 1), Vector3.Up)
             myEffectBack.Projection = Matrix.CreatePerspectiveFieldOfView(MathHelper.PiOver4, Me.Game.GraphicsDevice.Viewport.AspectRatio, 1.0F, mintDist * 4 + 1)
-            aGame = Nothing
         End If
 
         MyBase.Update(gameTime)

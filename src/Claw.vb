@@ -41,7 +41,6 @@ Public Class Claw
     ''' <value>Model characteristics </value>
     ''' <remarks> Resets the Matricies </remarks>
     Private Sub ResetModel()
-        Dim BoneTransforms(0 To 1) As Matrix
         Dim Scale As Single = mGameRun.UnitSize
         Dim mScale As New Vector3(Scale * 0.2, Scale * 0.2, Scale * 0.2)
         Dim mRotate As New Vector3(0, 90, 0)
@@ -49,8 +48,6 @@ Public Class Claw
         Dim mLocation As New Vector3(0, -Scale * 5, mRow * Scale)
         Dim World As Matrix = Matrix.Identity * Matrix.CreateScale(mScale) * Matrix.CreateRotationX(MathHelper.ToRadians(mRotate.X)) * Matrix.CreateRotationY(MathHelper.ToRadians(mRotate.Y)) * Matrix.CreateRotationZ(MathHelper.ToRadians(mRotate.Z)) * Matrix.CreateTranslation(mLocation)
         For Each mesh As ModelMesh In mModel.Meshes
-            ReDim BoneTransforms(mModel.Bones.Count)
-            mModel.CopyAbsoluteBoneTransformsTo(BoneTransforms)
             For Each effect As BasicEffect In mesh.Effects
                 effect.View = mGameRun.Effect.View
                 effect.Projection = mGameRun.Effect.Projection

@@ -58,7 +58,6 @@ Public Class savegame
         If Not stream Is Nothing Then
             If stream.Length > 0 Then
                 Dim datValue() As Byte = New Byte(4) {}
-                Dim count As Integer = 4
                 stream.Read(datValue, 0, 4)
                 mData.CurrentLevel = BitConverter.ToInt32(datValue, 0)
 
@@ -69,7 +68,6 @@ Public Class savegame
                     stream.Read(datValue, 0, 8)
 
                     mData.LevelScores(n) = BitConverter.ToInt64(datValue, 0)
-                    count += 8
 
                 Next
             End If

@@ -186,7 +186,6 @@ Public Class StartEndStates
             End If
             Dim tspElapsed As TimeSpan = gameTime.TotalGameTime - mOpStart
             Dim tsElapsed = tspElapsed.TotalSeconds
-            tspElapsed = gameTime.TotalGameTime - mOpStart
             Dim tsmElapsed = tspElapsed.TotalMilliseconds
 
             If tsElapsed > 0 And tsElapsed < 30 Then

@@ -158,13 +158,10 @@ Public Class ball
 #Region " Drawing "
 
     Private Sub ResetModel()
-        Dim BoneTransforms(0 To 1) As Matrix
         ' Scale is applied first, then rotation about X, Y and Z in that order, then the move to
         ' mLocation.
         Dim World As Matrix = Matrix.Identity * Matrix.CreateScale(mScale) * Matrix.CreateRotationX(MathHelper.ToRadians(mRotate.X)) * Matrix.CreateRotationY(MathHelper.ToRadians(mRotate.Y)) * Matrix.CreateRotationZ(MathHelper.ToRadians(mRotate.Z)) * Matrix.CreateTranslation(mLocation)
         For Each mesh As ModelMesh In mBall.Meshes
-            ReDim BoneTransforms(mBall.Bones.Count)
-            mBall.CopyAbsoluteBoneTransformsTo(BoneTransforms)
             For Each effect As BasicEffect In mesh.Effects
                 ' View and projection are copied from GameRun on every draw, so the ball follows
                 ' the current camera.
