@@ -42,11 +42,11 @@ Public Class Claw
     ''' <remarks> Resets the Matricies </remarks>
     Private Sub ResetModel()
         Dim Scale As Single = mGameRun.UnitSize
-        Dim mScale As New Vector3(Scale * 0.2, Scale * 0.2, Scale * 0.2)
-        Dim mRotate As New Vector3(0, 90, 0)
+        Dim vecScale As New Vector3(Scale * 0.2, Scale * 0.2, Scale * 0.2)
+        Dim vecRotate As New Vector3(0, 90, 0)
         ' Row times UnitSize gives the distance along the track, five units below zero height.
-        Dim mLocation As New Vector3(0, -Scale * 5, mRow * Scale)
-        Dim World As Matrix = Matrix.Identity * Matrix.CreateScale(mScale) * Matrix.CreateRotationX(MathHelper.ToRadians(mRotate.X)) * Matrix.CreateRotationY(MathHelper.ToRadians(mRotate.Y)) * Matrix.CreateRotationZ(MathHelper.ToRadians(mRotate.Z)) * Matrix.CreateTranslation(mLocation)
+        Dim vecLocation As New Vector3(0, -Scale * 5, mRow * Scale)
+        Dim World As Matrix = Matrix.Identity * Matrix.CreateScale(vecScale) * Matrix.CreateRotationX(MathHelper.ToRadians(vecRotate.X)) * Matrix.CreateRotationY(MathHelper.ToRadians(vecRotate.Y)) * Matrix.CreateRotationZ(MathHelper.ToRadians(vecRotate.Z)) * Matrix.CreateTranslation(vecLocation)
         For Each mesh As ModelMesh In mModel.Meshes
             For Each effect As BasicEffect In mesh.Effects
                 effect.View = mGameRun.Effect.View

@@ -55,13 +55,13 @@ Public Function CheckSquare(ByRef Location As Vector3) As Microsoft.Xna.Framewor
 
     Dim intX As Integer
     Dim intY As Integer
-    Dim msngX As Single = Location.X
-    Dim msngY As Single = Location.Z
+    Dim sngX As Single = Location.X
+    Dim sngY As Single = Location.Z
 
     ' For positive coordinates this rounds down to a tile index. For example, with a unit size
     ' of 10, X = 37 gives (37 - 7) / 10 = 3. Negative coordinates round toward zero.
-    intX = (msngX - (msngX Mod mUnitSize)) / mUnitSize
-    intY = (msngY - (msngY Mod mUnitSize)) / mUnitSize
+    intX = (sngX - (sngX Mod mUnitSize)) / mUnitSize
+    intY = (sngY - (sngY Mod mUnitSize)) / mUnitSize
     intY -= RowCount
 
     ' The lead-in rows, the image's first row and anything past the last cell all read as
@@ -76,15 +76,15 @@ Public Function CheckSquare(ByRef Location As Vector3) As Microsoft.Xna.Framewor
     ' = 20.5 on hole tile 2 probes 19.5, which falls on tile 1.
     If datColor = JumpType.Hole Then
 
-        msngX -= CSng(mUnitSize * 0.1)
-        intX = (msngX - (msngX Mod mUnitSize)) / mUnitSize
+        sngX -= CSng(mUnitSize * 0.1)
+        intX = (sngX - (sngX Mod mUnitSize)) / mUnitSize
         datColor = mdatLevel(intY * mWidth + intX)
 
         If datColor <> JumpType.Hole Then
             Return datColor
         Else
-            msngX += CSng(mUnitSize * 0.1) * 2
-            intX = Math.Min((msngX - (msngX Mod mUnitSize)) / mUnitSize, mWidth - 1)
+            sngX += CSng(mUnitSize * 0.1) * 2
+            intX = Math.Min((sngX - (sngX Mod mUnitSize)) / mUnitSize, mWidth - 1)
             datColor = mdatLevel(intY * mWidth + intX)
 
             If datColor <> JumpType.Hole Then

@@ -338,20 +338,20 @@ Partial Public Class GameRun : Inherits DrawableGameComponent : Implements IGame
     ''' <param name="Type"></param>
     ''' <remarks></remarks>
     Private Sub Controls_ClickedItem(ByVal Type As Integer) Handles Controls.ClickedItem
-        Dim lCurrentCamera As Single = 1
+        Dim sngSteerScale As Single = 1
 
         'Only use input commands when level not finished
         If mblnLevelStarted And Not LevelData.LevelEnded Then
             ' Steering is scaled down on slow tiles (0.5) and blocked entirely (0) over a hole.
-            If LevelData.SpeedMultiplier < 1 Then lCurrentCamera = LevelData.SpeedMultiplier
+            If LevelData.SpeedMultiplier < 1 Then sngSteerScale = LevelData.SpeedMultiplier
 
             Select Case Type
                 Case KeyType.Left
                     'increase x position
-                    Ball.LocationX += LevelData.MoveSpeed * LevelData.Direction * lCurrentCamera
+                    Ball.LocationX += LevelData.MoveSpeed * LevelData.Direction * sngSteerScale
                 Case KeyType.Right
                     'decrease
-                    Ball.LocationX -= LevelData.MoveSpeed * LevelData.Direction * lCurrentCamera
+                    Ball.LocationX -= LevelData.MoveSpeed * LevelData.Direction * sngSteerScale
                 Case KeyType.Jump
                     'jump
                     If Not (Ball.IsJumping) And Not (Ball.IsFalling) And Controls.Jumps > 0 Then

@@ -315,11 +315,11 @@ Public Class StartEndStates
 
         Dim v As New Microsoft.Xna.Framework.Vector2(intX, intY)
         If Justify > 0 Then
-            Dim mvecSize As Microsoft.Xna.Framework.Vector2 = font.MeasureString(strItem)
+            Dim vecSize As Microsoft.Xna.Framework.Vector2 = font.MeasureString(strItem)
             If Justify = 1 Then
-                v.X -= (mvecSize.X / 2)
+                v.X -= (vecSize.X / 2)
             Else
-                v.X -= mvecSize.X
+                v.X -= vecSize.X
             End If
         End If
 

@@ -119,11 +119,11 @@ Public Class overlay
         If Justify > 0 Then
             ' For a width of 80 at x 200, centred text starts at 160 and right-justified text at
             ' 120.
-            Dim wHalf As Vector2 = mFont.MeasureString(strItem)
+            Dim vecSize As Vector2 = mFont.MeasureString(strItem)
             If Justify = 1 Then
-                ptLeft.X -= wHalf.X / 2.0F
+                ptLeft.X -= vecSize.X / 2.0F
             Else
-                ptLeft.X -= wHalf.X
+                ptLeft.X -= vecSize.X
             End If
         End If
         ' The shadow is drawn first, 2 pixels down and right, so the text lands on top of it.
@@ -174,8 +174,8 @@ Public Class overlay
         MyBase.Draw(gameTime)
     End Sub
     Public Overrides Sub Update(ByVal gameTime As GameTime)
-        Dim mTouchState As TouchCollection = TouchPanel.GetState()
-        Dim mKeyState As KeyboardState = Keyboard.GetState 'Determine movement
+        Dim tcState As TouchCollection = TouchPanel.GetState()
+        Dim kbState As KeyboardState = Keyboard.GetState 'Determine movement
         Dim blnHandled As Boolean = False 'Did we get a button press?
         ' The clock stands still while it is not started: its start moves on with the game. A time
         ' set before the first Update counts from the first Update.
@@ -183,26 +183,26 @@ Public Class overlay
         If mtmrGameTime Is Nothing Then mtmrStartTime = gameTime.TotalGameTime
         ' The Time getter reads this, so Time must not be read before the first Update.
         mtmrGameTime = gameTime
-        For Each mLocation As TouchLocation In mTouchState
+        For Each tLocation As TouchLocation In tcState
             'left was hit
-            If IsTouching(mLocation, mLRectangle) Then
+            If IsTouching(tLocation, mLRectangle) Then
                 RaiseEvent ClickedItem(KeyType.Left)
                 blnHandled = True
             End If
             'RIGHT was hit
-            If IsTouching(mLocation, mRRectangle) And Not blnHandled Then
+            If IsTouching(tLocation, mRRectangle) And Not blnHandled Then
                 RaiseEvent ClickedItem(KeyType.Right)
             End If
             'Jump was hit
-            If IsTouching(mLocation, mJumpRectangle) Then
+            If IsTouching(tLocation, mJumpRectangle) Then
                 RaiseEvent ClickedItem(KeyType.Jump)
             End If
         Next
         ' Keys fire every frame while held, on top of any touches, so a command can be raised
         ' twice in one frame.
-        If mKeyState.IsKeyDown(Keys.Left) Then RaiseEvent ClickedItem(KeyType.Left)
-        If mKeyState.IsKeyDown(Keys.Right) Then RaiseEvent ClickedItem(KeyType.Right)
-        If mKeyState.IsKeyDown(Keys.Space) Then RaiseEvent ClickedItem(KeyType.Jump)
+        If kbState.IsKeyDown(Keys.Left) Then RaiseEvent ClickedItem(KeyType.Left)
+        If kbState.IsKeyDown(Keys.Right) Then RaiseEvent ClickedItem(KeyType.Right)
+        If kbState.IsKeyDown(Keys.Space) Then RaiseEvent ClickedItem(KeyType.Jump)
 
 
         If mblnDisplayFrameRate Then
