@@ -30,7 +30,7 @@ Public Class Game1
 
 #Region " Initialize "
 
-#Region " #Region Methods "
+#Region " Methods "
 
     Public Sub New()
         graphics = New GraphicsDeviceManager(Me)

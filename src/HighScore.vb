@@ -3,7 +3,6 @@ Imports Microsoft.Xna.Framework.Graphics
 Imports Microsoft.Xna.Framework
 Imports Microsoft.Xna.Framework.Input
 Imports Microsoft.Xna.Framework.Audio
-Imports Microsoft.Xna.Framework.Storage
 Imports CrossClasses
 
 ''' <summary>
