@@ -2,7 +2,7 @@ Imports Microsoft.Xna.Framework
 Imports Xunit
 
 ''' <summary>
-''' Job 10: the high scores screen, from the title and back.
+''' The high scores screen, from the title and back.
 ''' </summary>
 Public Class HighScoreTests
     Inherits GameTest

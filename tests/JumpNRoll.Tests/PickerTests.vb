@@ -1,7 +1,7 @@
 Imports Xunit
 
 ''' <summary>
-''' Job 3 and the picker's part of job 9.
+''' The level picker, its tiles locked and unlocked by the save file.
 ''' </summary>
 Public Class PickerTests
     Inherits GameTest

@@ -2,7 +2,7 @@ Imports Microsoft.Xna.Framework
 Imports Xunit
 
 ''' <summary>
-''' Jobs 4 to 9: a level from READY, SET, GO to its end.
+''' A level from READY, SET, GO to its end.
 ''' </summary>
 Public Class PlayTests
     Inherits GameTest

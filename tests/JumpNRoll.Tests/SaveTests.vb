@@ -1,7 +1,7 @@
 Imports Xunit
 
 ''' <summary>
-''' Job 9: finishing a level keeps the best scores and the highest unlocked level in the save file.
+''' Finishing a level keeps the best scores and the highest unlocked level in the save file.
 ''' </summary>
 Public Class SaveTests
     Inherits GameTest

@@ -3,7 +3,7 @@ Imports Microsoft.Xna.Framework.Input.Touch
 Imports Xunit
 
 ''' <summary>
-''' Jobs 1 and 2: start, the title with its demo track, Exit.
+''' Start, the title with its demo track, Exit.
 ''' </summary>
 Public Class TitleTests
     Inherits GameTest
